@@ -656,6 +656,75 @@ Public Class Settings
         Return re
     End Function
     ''' <summary>
+    ''' Builds the terminal's upload list by the rules that WriteEmptyINI writes into the template's
+    ''' Upload section. Returns False when the terminal does not answer.
+    ''' </summary>
+    Public Function TranslateUploadWildcards(ByVal AddressByte As Byte) As Boolean
+        Dim DirList As New StringBuilder(MAX_DIRSIZE)
+        If MultiDLL.HM_dir(CommunicationInfo.ComPort, AddressByte, DirList) <> MultiDLL.COMMUNICATION_RETURNCODE.Successfully Then
+            Return False
+        End If
+
+        Dim Address As String = Chr(AddressByte)
+        Dim Files_On_Terminal() As String = CommunicationInfo.FileNames_On_Terminal.Split(","c)
+        Dim Files_On_PC() As String = CommunicationInfo.FilePathNames_On_PC.Split(","c)
+        Dim Names_On_Device() As String = DirList.ToString.Split(New String() {ControlChars.CrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim UploadFiles As New List(Of File)
+
+        ' The PC folder entries, for rules 2b and 3a.
+        Dim PCFolder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") = -1 AndAlso Directory.Exists(p.Trim()))
+        If PCFolder Is Nothing Then PCFolder = AppPath
+
+        If UBound(Files_On_Terminal) = 0 AndAlso UBound(Files_On_PC) = 0 AndAlso Files_On_Terminal(0).IndexOf("*") = -1 _
+        AndAlso Files_On_PC(0).IndexOf("*") = -1 AndAlso Files_On_PC(0).Trim() = System.IO.Path.GetFileName(Files_On_PC(0).Trim()) Then
+            ' 1. The file is renamed, into the application folder.
+            UploadFiles.Add(NewUploadFile(Files_On_Terminal(0).Trim(), Path.Combine(AppPath, Files_On_PC(0).Trim()), Address))
+        Else
+            For Each Name As String In Files_On_Terminal
+                Name = Name.Trim()
+                If Name.IndexOf("*") = -1 Then
+                    ' 3a. A PC folder, else 3b. the application folder.
+                    UploadFiles.Add(NewUploadFile(Name, Path.Combine(PCFolder.Trim(), Name), Address))
+                    Continue For
+                End If
+                For Each Match As String In Names_On_Device
+                    If Not Match.ToUpper() Like Name.ToUpper() Then Continue For
+                    Dim Extension As String = Path.GetExtension(Match)
+                    ' 2a. The folder of a PC entry with a wildcard and the same extension, else 2b. a
+                    ' PC folder, else 2c. the application folder.
+                    Dim Folder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") <> -1 AndAlso String.Compare(Path.GetExtension(p.Trim()), Extension, True) = 0)
+                    If Folder Is Nothing Then
+                        Folder = PCFolder
+                    Else
+                        Folder = Path.GetDirectoryName(Folder.Trim())
+                        If Folder = "" Then Folder = AppPath
+                    End If
+                    UploadFiles.Add(NewUploadFile(Match, Path.Combine(Folder.Trim(), Match), Address))
+                Next
+            Next
+        End If
+
+        With CommunicationInfo(AddressByte)
+            .UploadFiles = UploadFiles.ToArray()
+            .FileCount = UploadFiles.Count
+            ReDim .FileIsDone(.FileCount - 1)
+            .DoneCount = 0
+            .CurrentFileIndex = 0
+            .IsDone = False
+        End With
+        Return True
+    End Function
+    ''' <summary>
+    ''' The terminal address is added to the uploaded file name, e.g. data.txt gives data_A.txt.
+    ''' </summary>
+    Private Function NewUploadFile(ByVal NameOnTerminal As String, ByVal PathOnPC As String, ByVal Address As String) As File
+        Dim UploadFile As New File
+        UploadFile.NameOnTerminal = NameOnTerminal
+        UploadFile.NameOnPC = Path.GetFileNameWithoutExtension(PathOnPC) & "_" & Address & Path.GetExtension(PathOnPC)
+        UploadFile.PathNameOnPC = Path.Combine(Path.GetDirectoryName(PathOnPC), UploadFile.NameOnPC)
+        Return UploadFile
+    End Function
+    ''' <summary>
     ''' Overwrites any earlier session file.
     ''' </summary>
     Public Sub Serialize()

@@ -71,6 +71,8 @@ Partial Public Class frmMain
 
         ' Release system resources
         Me.NotifyIcon.Dispose()
+        ' Saves the session while a terminal is unfinished, so the next start can resume it.
+        Me.CS.Dispose()
     End Sub
 
 #Region " Notify Icon Handling "
@@ -330,6 +332,99 @@ Partial Public Class frmMain
 
         End With
 
+    End Sub
+
+    Private Delegate Function NextPacket(ByRef ByteCount As Integer, ByRef PacketCount As Integer) As MultiDLL.COMMUNICATION_RETURNCODE
+
+    Private Sub DownloadToTerminal(ByVal Address As Byte)
+        Dim ReturnCode As MultiDLL.COMMUNICATION_RETURNCODE
+        Dim TotalLength As Integer
+
+        With Me.CS.CommunicationInfo(Address)
+            For Index As Integer = .CurrentFileIndex To .FileCount - 1
+                If Me.IsCanceled Then Exit Sub
+                .CurrentFileIndex = Index
+                If .FileIsDone(Index) Then Continue For
+
+                Dim DownloadFile As Settings.File = Me.CS.CommunicationInfo.DownloadFiles(Index)
+                ShowFile(Index, .FileCount, DownloadFile.PathNameOnPC)
+                ReturnCode = MultiDLL.HM_download1(Me.CS.CommunicationInfo.ComPort, Address, DownloadFile.PathNameOnPC, DownloadFile.NameOnTerminal, TotalLength)
+                If ReturnCode = MultiDLL.COMMUNICATION_RETURNCODE.Successfully Then
+                    ReturnCode = SendPackets(AddressOf MultiDLL.HM_download2, TotalLength)
+                End If
+
+                If ReturnCode <> MultiDLL.COMMUNICATION_RETURNCODE.Successfully Then
+                    ShowError(Address, "Download " & DownloadFile.PathNameOnPC, ReturnCode)
+                    Exit Sub
+                End If
+                .FileIsDone(Index) = True
+                .DoneCount += 1
+            Next
+            .IsDone = (.DoneCount = .FileCount)
+        End With
+    End Sub
+
+    Private Sub UploadFromTerminal(ByVal Address As Byte)
+        Dim ReturnCode As MultiDLL.COMMUNICATION_RETURNCODE
+
+        With Me.CS.CommunicationInfo(Address)
+            For Index As Integer = 0 To .FileCount - 1
+                If Me.IsCanceled Then Exit Sub
+                If .FileIsDone(Index) Then Continue For
+
+                Dim UploadFile As Settings.File = .UploadFiles(Index)
+                ShowFile(Index, .FileCount, UploadFile.PathNameOnPC)
+                Dim Size As Integer = GetFileSize(Address, UploadFile.NameOnTerminal)
+                ReturnCode = MultiDLL.HM_upload1(Me.CS.CommunicationInfo.ComPort, Address, UploadFile.NameOnTerminal, New System.Text.StringBuilder(UploadFile.PathNameOnPC))
+                If ReturnCode = MultiDLL.COMMUNICATION_RETURNCODE.Successfully Then
+                    ReturnCode = SendPackets(AddressOf MultiDLL.HM_upload2, Size)
+                End If
+
+                If ReturnCode <> MultiDLL.COMMUNICATION_RETURNCODE.Successfully Then
+                    ' The file stays for the next pass.
+                    ShowError(Address, "Upload " & UploadFile.NameOnTerminal, ReturnCode)
+                    Continue For
+                End If
+                .FileIsDone(Index) = True
+                .DoneCount += 1
+                If Me.CS.CommunicationInfo.Delete_From_Device_After_Upload Then
+                    MultiDLL.HM_delete(Me.CS.CommunicationInfo.ComPort, Address, UploadFile.NameOnTerminal)
+                End If
+            Next
+            .IsDone = (.DoneCount = .FileCount)
+        End With
+    End Sub
+
+    Private Sub ShowFile(ByVal Index As Integer, ByVal FileCount As Integer, ByVal PathNameOnPC As String)
+        Me.lblFileIndex.Text = String.Format("File {0} of {1}", Index + 1, FileCount)
+        With Me.ProgressBarFileIndex
+            .Maximum = FileCount
+            .Value = Index + 1
+        End With
+        Me.lblFile.Text = CompactString(PathNameOnPC, Me.lblFile.Width, Me.lblFile.Font, TextFormatFlags.PathEllipsis)
+    End Sub
+
+    ''' <summary>
+    ''' Calls the DLL's second transfer function while it answers one packet (Unsuccesful), moving
+    ''' ProgressBarFile and letting the form handle its events in between.
+    ''' </summary>
+    Private Function SendPackets(ByVal Transfer As NextPacket, ByVal TotalLength As Integer) As MultiDLL.COMMUNICATION_RETURNCODE
+        Dim ReturnCode As MultiDLL.COMMUNICATION_RETURNCODE
+        Dim ByteCount, PacketCount As Integer
+
+        Me.ProgressBarFile.Value = 0
+        Me.ProgressBarFile.Maximum = TotalLength
+        Do
+            ReturnCode = Transfer(ByteCount, PacketCount)
+            Me.ProgressBarFile.Value = Math.Min(ByteCount, TotalLength)
+            Application.DoEvents()
+        Loop While ReturnCode = MultiDLL.COMMUNICATION_RETURNCODE.Unsuccesful
+        Return ReturnCode
+    End Function
+
+    Private Sub ShowError(ByVal Address As Byte, ByVal Message As String, ByVal ReturnCode As MultiDLL.COMMUNICATION_RETURNCODE)
+        WriteMessageToLog(Address, Message, ReturnCode)
+        Me.lblError.Text = MultiDLL.GetReturnCodeDescription(ReturnCode)
     End Sub
 
     ''' <summary>
