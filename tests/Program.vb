@@ -6,7 +6,7 @@
 ''' meanwhile is answered at once, so that no test waits on a dialog.
 ''' </summary>
 Friend Module Program
-    Public ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
     Public ReadOnly Terminals As String = Path.Combine(Folder, "terminals")
 
     ''' <summary>
