@@ -32,7 +32,7 @@ Partial Public Class frmMain
         Me.lblFileIndex.Text = DEFAULTTEXT_FILEINDEX
         Me.lblFile.Text = DEFAULTTEXT_FILE
         Me.lblError.Text = ""
-        Me.lblDLLVersion.Text = "DLL version " & MultiDLL.HM_version().ToString()
+        Me.lblDLLVersion.Text = "DLL version " & DLLVersion().ToString()
 
         Me.IsClosingRequested = False
         Me.IsCommunicating = False
@@ -46,6 +46,15 @@ Partial Public Class frmMain
         End With
 
     End Sub
+
+    ''' <summary>
+    ''' Mono looks up a DLL function when the method that calls it is compiled. Called from a method of
+    ''' its own, multidll.dll is looked up after Settings.Initialize has written it beside the exe.
+    ''' </summary>
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function DLLVersion() As Integer
+        Return MultiDLL.HM_version()
+    End Function
 
     Private Sub frmMain_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         ' Minimizing hides the form, and ShowInTaskbar is False, so the tray icon is the only way
