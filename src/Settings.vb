@@ -666,25 +666,24 @@ Public Class Settings
         End If
 
         Dim Address As String = Chr(AddressByte)
-        Dim Files_On_Terminal() As String = CommunicationInfo.FileNames_On_Terminal.Split(","c)
-        Dim Files_On_PC() As String = CommunicationInfo.FilePathNames_On_PC.Split(","c)
+        Dim Files_On_Terminal() As String = Array.ConvertAll(CommunicationInfo.FileNames_On_Terminal.Split(","c), Function(Name) Name.Trim())
+        Dim Files_On_PC() As String = Array.ConvertAll(CommunicationInfo.FilePathNames_On_PC.Split(","c), Function(Name) Name.Trim())
         Dim Names_On_Device() As String = DirList.ToString.Split(New String() {ControlChars.CrLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim UploadFiles As New List(Of File)
 
-        ' The PC folder entries, for rules 2b and 3a.
-        Dim PCFolder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") = -1 AndAlso Directory.Exists(p.Trim()))
+        ' The PC entry without file name, for rules 2b and 3a.
+        Dim PCFolder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") = -1 AndAlso Directory.Exists(p))
         If PCFolder Is Nothing Then PCFolder = AppPath
 
         If UBound(Files_On_Terminal) = 0 AndAlso UBound(Files_On_PC) = 0 AndAlso Files_On_Terminal(0).IndexOf("*") = -1 _
-        AndAlso Files_On_PC(0).IndexOf("*") = -1 AndAlso Files_On_PC(0).Trim() = System.IO.Path.GetFileName(Files_On_PC(0).Trim()) Then
+        AndAlso Files_On_PC(0).IndexOf("*") = -1 AndAlso Files_On_PC(0) = Path.GetFileName(Files_On_PC(0)) Then
             ' 1. The file is renamed, into the application folder.
-            UploadFiles.Add(NewUploadFile(Files_On_Terminal(0).Trim(), Path.Combine(AppPath, Files_On_PC(0).Trim()), Address))
+            UploadFiles.Add(NewUploadFile(Files_On_Terminal(0), Path.Combine(AppPath, Files_On_PC(0)), Address))
         Else
             For Each Name As String In Files_On_Terminal
-                Name = Name.Trim()
                 If Name.IndexOf("*") = -1 Then
                     ' 3a. A PC folder, else 3b. the application folder.
-                    UploadFiles.Add(NewUploadFile(Name, Path.Combine(PCFolder.Trim(), Name), Address))
+                    UploadFiles.Add(NewUploadFile(Name, Path.Combine(PCFolder, Name), Address))
                     Continue For
                 End If
                 For Each Match As String In Names_On_Device
@@ -692,14 +691,14 @@ Public Class Settings
                     Dim Extension As String = Path.GetExtension(Match)
                     ' 2a. The folder of a PC entry with a wildcard and the same extension, else 2b. a
                     ' PC folder, else 2c. the application folder.
-                    Dim Folder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") <> -1 AndAlso String.Compare(Path.GetExtension(p.Trim()), Extension, True) = 0)
+                    Dim Folder As String = Array.Find(Files_On_PC, Function(p) p.IndexOf("*") <> -1 AndAlso String.Compare(Path.GetExtension(p), Extension, True) = 0)
                     If Folder Is Nothing Then
                         Folder = PCFolder
                     Else
-                        Folder = Path.GetDirectoryName(Folder.Trim())
+                        Folder = Path.GetDirectoryName(Folder)
                         If Folder = "" Then Folder = AppPath
                     End If
-                    UploadFiles.Add(NewUploadFile(Match, Path.Combine(Folder.Trim(), Match), Address))
+                    UploadFiles.Add(NewUploadFile(Match, Path.Combine(Folder, Match), Address))
                 Next
             Next
         End If
