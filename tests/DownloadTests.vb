@@ -1,3 +1,4 @@
+<Collection("Program")>
 Public Class DownloadTests
 
     Private Shared Function PCFile(ByVal Name As String, ByVal Length As Integer) As Byte()

@@ -1,4 +1,18 @@
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+''' <summary>
+''' Mono binds a DLL function when the first method that calls it is compiled, so the program's first
+''' start, which writes multidll.dll beside it, runs before the tests, one after another.
+''' </summary>
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of FirstStart)
+End Class
+
+Public Class FirstStart
+    Public Sub New()
+        Reset()
+        Answering(Sub() Call New Settings().Initialize())
+    End Sub
+End Class
 
 ''' <summary>
 ''' Starts the program's main form as My.MyApplication does, in the test output folder (the

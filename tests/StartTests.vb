@@ -1,8 +1,11 @@
+<Collection("Program")>
 Public Class StartTests
 
     <Fact>
     Public Sub FirstStartWritesTemplateThatReadsBackComplete()
         Reset()
+        File.Delete(Path.Combine(Folder, "multidll.dll"))
+        File.Delete(Path.Combine(Folder, "onlinedll.dll"))
         Assert.Equal({"Error!"}, Run())
         Assert.True(File.Exists(Path.Combine(Folder, "multidll.dll")))
         Assert.True(File.Exists(Path.Combine(Folder, "onlinedll.dll")))
