@@ -503,7 +503,7 @@ Partial Public Class frmMain
                     Me.CS.CommunicationInfo.ComPort, _
                     Address, _
                     Message, _
-                    MultiDLL.GetReturnCodeDescription(ReturnCode, True, True, True))
+                    MultiDLL.GetReturnCodeDescription(ReturnCode, True, False, True))
 
                 ' The log file is opened in append mode and closed after each line.
                 With New System.IO.StreamWriter(System.IO.Path.Combine(Me.CS.AppPath, Me.CS.LOGFileName), True)

@@ -33,7 +33,7 @@ Public Class DownloadTests
         Assert.Empty(Directory.GetFiles(TerminalFolder("B")))
         Dim Log() As String = File.ReadAllLines(Path.Combine(Folder, "OneTwoComm.log"))
         Assert.Single(Log)
-        Assert.Matches(",COM1,65,.*MISSING.CSV,0x34: File open error$", Log(0))
+        Assert.Matches(",COM1,65,.*MISSING.CSV,FileOpenError: File open error$", Log(0))
 
         ' Resumed, A gets only the file it lacks, and B both.
         File.Delete(Path.Combine(TerminalFolder("A"), "data.csv"))

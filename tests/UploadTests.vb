@@ -70,7 +70,7 @@ Public Class UploadTests
         ' Create new refuses the existing file: it is logged and stays on the terminal.
         WriteINI(0, "A", "result.csv", "DATA.CSV", "Y")
         Assert.Empty(Run(Seconds:=1))
-        Assert.Matches(",COM1,65,.*result.csv,0x33: ", File.ReadAllLines(Path.Combine(Folder, "OneTwoComm.log")).Single())
+        Assert.Matches(",COM1,65,.*result.csv,FileAlreadyExistsSystemCanNotChangeFileName: ", File.ReadAllLines(Path.Combine(Folder, "OneTwoComm.log")).Single())
         Assert.Equal("older", File.ReadAllText(Path.Combine(Folder, "DATA_A.CSV")))
         Assert.True(File.Exists(Path.Combine(TerminalFolder("A"), "result.csv")))
 
