@@ -133,8 +133,8 @@ Public Class MultiDLL
  End Sub
  <DllImport("multidll", EntryPoint:="HC_modem_cmd")> _
  Public Shared Function HC_modem_cmd(ByVal port As Integer, _
-       ByVal str As String, _
-       <MarshalAs(UnmanagedType.LPStr)> ByVal wait As Integer) As COMMUNICATION_RETURNCODE
+       <MarshalAs(UnmanagedType.LPStr)> ByVal str As String, _
+       ByVal wait As Integer) As COMMUNICATION_RETURNCODE
  End Function
  'MR320 Serial Port Field Protocol Function
  <DllImport("multidll", EntryPoint:="HM_320_field_port")> _
@@ -558,8 +558,10 @@ Public Class MultiDLL
  Public FLOWCONTROL As FLOWCONTROL_ENUM = FLOWCONTROL_ENUM.None
  '
  Public Function GetBaudRate(ByVal Nr As BAUDRATE_ENUM) As Integer
-  ' Unknown, BaudRate_110 and undefined values have no case and return the default 0.
+  ' Unknown and undefined values have no case and return the default 0.
   Select Case Nr
+   Case BAUDRATE_ENUM.BaudRate_110
+    Return 110
    Case BAUDRATE_ENUM.BaudRate_300
     Return 300
    Case BAUDRATE_ENUM.BaudRate_600
@@ -987,7 +989,8 @@ Public Class MultiDLL
   If send_count > 1 Then
    Return Interprete(send_buf)
   Else
-   ' A single-byte reply maps ACK to Successfully and NAK to Unsuccesful.
+   ' A single-byte reply maps ACK to Successfully and NAK to Unsuccesful; no reply, or a reply cut
+   ' off after its STX, is a time-out.
    Select Case send_buf(0)
     Case ASCII.ACK
      Return COMMUNICATION_RETURNCODE.Successfully
@@ -995,7 +998,7 @@ Public Class MultiDLL
      Return COMMUNICATION_RETURNCODE.Unsuccesful
     Case Else
      sReceived = ""
-     Return send_buf(0)
+     Return COMMUNICATION_RETURNCODE.TimeOut
    End Select
   End If
   '

@@ -611,7 +611,7 @@ Public Class Settings
         Dim lSearchPatterns As Integer
         Dim Folder As String
         Dim SearchPattern As String
-        Dim re() As String = Nothing
+        Dim re() As String = {}
         Dim i As Integer, j As Integer
 
         ' Nothing is returned only when the PC list and the terminal list each hold one name with
@@ -639,7 +639,9 @@ Public Class Settings
                 If Folder = "" Then Folder = AppPath
                 SearchPattern = System.IO.Path.GetFileName(dfn)
                 ' Only the top folder is searched. A pattern with no folder searches the
-                ' application folder, and a pattern that matches nothing adds no entry.
+                ' application folder, and a pattern that matches nothing, or whose folder is
+                ' missing, adds no entry.
+                If Not System.IO.Directory.Exists(Folder) Then Continue For
                 For Each Filename As String In My.Computer.FileSystem.GetFiles(Folder, FileIO.SearchOption.SearchTopLevelOnly, SearchPattern)
                     lSearchPatterns += 1
                     ReDim Preserve re(lSearchPatterns - 1)

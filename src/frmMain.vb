@@ -245,6 +245,8 @@ Partial Public Class frmMain
             Next
 
             MultiDLL.HM_CloseCommPort(.CommunicationInfo.ComPort)
+            ' Broken off before the last terminal: the session stays for the next start.
+            If TerminalIndex <= TerminalCount Then Exit Sub
 
             ' Since 1.1.3
             MessageBox.Show("All files are downloaded!" & Chr(13) & Chr(10) & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
@@ -317,9 +319,6 @@ Partial Public Class frmMain
             Me.ProgressBarTerminal.Value = 0
             MultiDLL.HM_CloseCommPort(.CommunicationInfo.ComPort)
 
-            Dim XMLPath As String = System.IO.Path.Combine(.AppPath, .XMLFileName)
-            If System.IO.File.Exists(XMLPath) Then System.IO.File.Delete(XMLPath)
-
             ' The application exits only when every terminal reports IsDone. Otherwise the timer
             ' runs another pass.
             Dim FinishedAll As Boolean = True
@@ -334,6 +333,8 @@ Partial Public Class frmMain
             End With
 
             If FinishedAll Then
+                Dim XMLPath As String = System.IO.Path.Combine(.AppPath, .XMLFileName)
+                If System.IO.File.Exists(XMLPath) Then System.IO.File.Delete(XMLPath)
                 ' Since 1.1.3
                 MessageBox.Show("All files are uploaded!" & Chr(13) & Chr(10) & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 System.Windows.Forms.Application.Exit()

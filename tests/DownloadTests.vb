@@ -43,4 +43,30 @@ Public Class DownloadTests
         Assert.Equal(2, Directory.GetFiles(TerminalFolder("B")).Length)
     End Sub
 
+    <Theory>
+    <InlineData("*.NONE")>
+    <InlineData("NOFOLDER/*.CSV")>
+    Public Sub PatternWithoutMatchesDownloadsNothing(ByVal OnPC As String)
+        Reset("A")
+        WriteINI(3, "A", "", Path.Combine(Folder, OnPC))
+
+        Assert.Equal({"Ready"}, Run(Seconds:=2))
+        Assert.Empty(Directory.GetFiles(TerminalFolder("A")))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingDuringATransferKeepsTheNextTerminalForTheSession()
+        Reset("A", "B")
+        PCFile("DATA.CSV", 1000)
+        WriteINI(3, "AB", "", "DATA.CSV")
+        Dim Main As New frmMain, FileLabel As Control = Main.Controls.Find("lblFile", True).Single()
+
+        ' Closed as A's file starts: A finishes it, and B is left for the next start.
+        AddHandler FileLabel.TextChanged, Sub() If FileLabel.Text <> "" Then Main.Close()
+        Assert.Empty(Answering(Sub() Application.Run(Main)))
+        Assert.Single(Directory.GetFiles(TerminalFolder("A")))
+        Assert.Empty(Directory.GetFiles(TerminalFolder("B")))
+        Assert.True(File.Exists(Path.Combine(Folder, "OneTwoComm.xml")))
+    End Sub
+
 End Class

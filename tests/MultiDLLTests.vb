@@ -14,7 +14,7 @@ Public Class MultiDLLTests
 
             Line.TERMINAL_ADDRESS = Asc("B")
             Received = ""
-            Assert.NotEqual(MultiDLL.COMMUNICATION_RETURNCODE.Successfully, Line.SendCommand("A", sReceived:=Received))
+            Assert.Equal(MultiDLL.COMMUNICATION_RETURNCODE.TimeOut, Line.SendCommand("A", sReceived:=Received))
             Assert.Equal("", Received)
         Finally
             MultiDLL.HM_CloseCommPort(1)

@@ -82,4 +82,20 @@ Public Class UploadTests
         Assert.False(File.Exists(Path.Combine(TerminalFolder("A"), "result.csv")))
     End Sub
 
+    <Fact>
+    Public Sub SessionStaysBetweenPassesWhileATerminalIsUnfinished()
+        FillTerminals("A")
+        WriteINI(1, "AB", "result.csv", "DATA.CSV")
+        Dim Main As New frmMain, Deadline As Date = Now.AddSeconds(1), Kept As Boolean?
+
+        ' B does not answer, so after the first pass the program waits for the next one.
+        Answering(Sub() Application.Run(Main), OnTick:=Sub()
+                                                           If Now < Deadline OrElse Kept.HasValue Then Exit Sub
+                                                           Kept = File.Exists(Path.Combine(Folder, "OneTwoComm.xml"))
+                                                           Main.Close()
+                                                       End Sub)
+        Assert.True(File.Exists(Path.Combine(Folder, "DATA_A.CSV")))
+        Assert.True(Kept)
+    End Sub
+
 End Class
