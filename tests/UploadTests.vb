@@ -85,6 +85,7 @@ Public Class UploadTests
     <Fact>
     Public Sub SessionStaysBetweenPassesWhileATerminalIsUnfinished()
         FillTerminals("A")
+        File.Delete(Path.Combine(Folder, "DATA_A.CSV"))
         WriteINI(1, "AB", "result.csv", "DATA.CSV")
         Dim Main As New frmMain, Deadline As Date = Now.AddSeconds(1), Kept As Boolean?
 
