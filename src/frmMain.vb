@@ -249,10 +249,10 @@ Partial Public Class frmMain
             If TerminalIndex <= TerminalCount Then Exit Sub
 
             ' Since 1.1.3
-            MessageBox.Show("All files are downloaded!" & Chr(13) & Chr(10) & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+            MessageBox.Show("All files are downloaded!" & ControlChars.CrLf & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
             ' The settings XML is deleted before exiting.
-            Dim szXMLFolder As String = System.IO.Path.Combine(.AppPath, .XMLFileName)
-            If System.IO.File.Exists(szXMLFolder) Then System.IO.File.Delete(szXMLFolder)
+            Dim XMLPath As String = System.IO.Path.Combine(.AppPath, .XMLFileName)
+            If System.IO.File.Exists(XMLPath) Then System.IO.File.Delete(XMLPath)
             System.Windows.Forms.Application.Exit()
 
         End With
@@ -336,7 +336,7 @@ Partial Public Class frmMain
                 Dim XMLPath As String = System.IO.Path.Combine(.AppPath, .XMLFileName)
                 If System.IO.File.Exists(XMLPath) Then System.IO.File.Delete(XMLPath)
                 ' Since 1.1.3
-                MessageBox.Show("All files are uploaded!" & Chr(13) & Chr(10) & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                MessageBox.Show("All files are uploaded!" & ControlChars.CrLf & .EXEFileName & " will close now.", "Ready", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 System.Windows.Forms.Application.Exit()
             End If
 
