@@ -81,14 +81,12 @@ Public Class Settings
         ' never overwritten.
         Dim s As String = Path.Combine(AppPath, MULTIDLLNAME)
         If System.IO.File.Exists(s) = False Then
-            Dim mb() As Byte = My.Resources.multidll
-            System.IO.File.WriteAllBytes(s, mb)
+            System.IO.File.WriteAllBytes(s, My.Resources.multidll)
         End If
 
         s = Path.Combine(AppPath, ONLINEDLLNAME)
         If System.IO.File.Exists(s) = False Then
-            Dim mb() As Byte = My.Resources.OnlineDll
-            System.IO.File.WriteAllBytes(s, mb)
+            System.IO.File.WriteAllBytes(s, My.Resources.OnlineDll)
         End If
 
         s = Path.Combine(AppPath, XMLFileName)
@@ -172,16 +170,16 @@ Public Class Settings
         If Not Me.disposedValue Then
             If disposing Then
                 With CommunicationInfo
-                    Dim b As Boolean = False
+                    Dim HasUnfinishedTerminal As Boolean = False
                     If Not (.Terminals Is Nothing) Then
                         For i As Integer = 0 To .Terminals.Length - 1
                             If Not .Terminals(i).IsDone Then
-                                b = True
+                                HasUnfinishedTerminal = True
                                 Exit For
                             End If
                         Next
                     End If
-                    If b Then
+                    If HasUnfinishedTerminal Then
                         Serialize()
                     Else
                         Dim s As String = Path.Combine(AppPath, XMLFileName)
@@ -264,7 +262,7 @@ Public Class Settings
                             ' The baud rate text is mapped to an enum member name, e.g. "38400"
                             ' becomes BaudRate_38400. A rate with no such member throws and is
                             ' reported as a read error.
-                            .BaudRate = CInt([Enum].Parse(GetType(MultiDLL.BAUDRATE_ENUM), "BaudRate_" & VarValues(1).Trim()))
+                            .BaudRate = [Enum].Parse(GetType(MultiDLL.BAUDRATE_ENUM), "BaudRate_" & VarValues(1).Trim())
                             .DataBits = Integer.Parse(VarValues(2).Trim())
                             .StopBits = Integer.Parse(VarValues(3).Trim())
                             .Parity = Integer.Parse(VarValues(4).Trim())
@@ -555,9 +553,9 @@ Public Class Settings
                     ' fills the buffer. The terminal gets the 8.3 short name in lower case, e.g.
                     ' report~1.txt for a longer name, when the volume provides one.
                     Short_Length = GetShortPathName(.PathNameOnPC, Nothing, 0)
-                    Dim new_StringBuilder As New StringBuilder(Short_Length)
-                    Short_Length = GetShortPathName(.PathNameOnPC, new_StringBuilder, new_StringBuilder.Capacity)
-                    .NameOnTerminal = System.IO.Path.GetFileName(new_StringBuilder.ToString.ToLower())
+                    Dim ShortPathName As New StringBuilder(Short_Length)
+                    Short_Length = GetShortPathName(.PathNameOnPC, ShortPathName, ShortPathName.Capacity)
+                    .NameOnTerminal = System.IO.Path.GetFileName(ShortPathName.ToString.ToLower())
                 End With
             Next
 
@@ -608,10 +606,10 @@ Public Class Settings
     ''' </summary>
     Private Function TranslateDownloadWildcards() As String()
         Dim Download_Filenames() As String = CommunicationInfo.FilePathNames_On_PC.Split(",")
-        Dim lSearchPatterns As Integer
+        Dim lPathNames As Integer
         Dim Folder As String
         Dim SearchPattern As String
-        Dim re() As String = {}
+        Dim PathNames() As String = {}
         Dim i As Integer, j As Integer
 
         ' Nothing is returned only when the PC list and the terminal list each hold one name with
@@ -643,19 +641,19 @@ Public Class Settings
                 ' missing, adds no entry.
                 If Not System.IO.Directory.Exists(Folder) Then Continue For
                 For Each Filename As String In My.Computer.FileSystem.GetFiles(Folder, FileIO.SearchOption.SearchTopLevelOnly, SearchPattern)
-                    lSearchPatterns += 1
-                    ReDim Preserve re(lSearchPatterns - 1)
-                    re(lSearchPatterns - 1) = Filename
+                    lPathNames += 1
+                    ReDim Preserve PathNames(lPathNames - 1)
+                    PathNames(lPathNames - 1) = Filename
                 Next
             Else
                 ' Names without a wildcard are passed on as written, with no check that the file
                 ' exists.
-                lSearchPatterns += 1
-                ReDim Preserve re(lSearchPatterns - 1)
-                re(lSearchPatterns - 1) = dfn
+                lPathNames += 1
+                ReDim Preserve PathNames(lPathNames - 1)
+                PathNames(lPathNames - 1) = dfn
             End If
         Next
-        Return re
+        Return PathNames
     End Function
     ''' <summary>
     ''' Builds the terminal's upload list by the rules that WriteEmptyINI writes into the template's
