@@ -1064,7 +1064,7 @@ Public Class MultiDLL
      ' Hex of a byte from &H40 to &H4F has two digits, so Chars(1) is the low nibble. &H40 and
      ' &H43 print as <CS=03>.
      s1 = "<CS=" & Hex(b(i)).Chars(1)
-     s1 &= CStr(Hex(b(i + 1)).Chars(1)) & ">"
+     s1 &= Hex(b(i + 1)).Chars(1) & ">"
      s &= s1
      If bLastCharByteWithHighBit Then
       s1 = " "
@@ -1148,9 +1148,9 @@ Public Class MultiDLL
      sIn = sIn.Substring(i).TrimStart
     ' Double-quoted text is copied literally too. Here the rest is not trimmed, so the next token
     ' must follow the closing quote directly.
-    Case "" & Chr(34)
+    Case ControlChars.Quote
      sIn = sIn.Substring(1)
-     i = InStr(sIn, "" & Chr(34))
+     i = InStr(sIn, ControlChars.Quote)
      If i = 0 Then
       Return ""
      End If
